@@ -1,6 +1,6 @@
 Imports System.IO
 
-Class Script2exe
+Partial Class Script2exe
 
     Shared Sub Main(ByVal args As String())
 
