@@ -20,9 +20,9 @@ Public Class ReportTests
 
     ' Runs the program; on a terminal made by script(1), its standard input is not redirected and the
     ' claims are typed there. Returns standard output and standard error, and checks that no temp
-    ' file is left.
+    ' file is left in the temp folder, whose path holds a space.
     Private Shared Function Run(claims As String, Optional args As String() = Nothing, Optional withMawk As Boolean = True, Optional terminal As Boolean = False) As (Out As String, Err As String)
-        Dim tmp As String = Directory.CreateTempSubdirectory().FullName
+        Dim tmp As String = Directory.CreateTempSubdirectory("claims ").FullName
         Dim psi As New ProcessStartInfo("mono")
         If terminal Then
             psi.FileName = "script"
@@ -76,7 +76,7 @@ Public Class ReportTests
             "【請求項２】請求項1に記載の装置、1" & vbLf &
             "【請求項３】請求項2又は1に記載の装置、2,,1" & vbLf &
             "【請求項４】（独）請求項1とは別の装置 1" & vbLf).Out
-        Assert.StartsWith("<html><head>", report)
+        Assert.StartsWith("<html><head><meta charset='Shift_JIS'>", report)
         Assert.Contains("<style>", report)
         Assert.Contains("tip.id='tip';", report)
         Assert.Contains("el.classList.add('flashing');", report)
@@ -110,7 +110,7 @@ Public Class ReportTests
     End Sub
 
     <Fact>
-    Sub AntecedentLinks_NearestParentFirstAndNoneForAnIndependentClaim()
+    Sub AntecedentLinks_NearestParentFirstThenNearestEarlierClaim()
         Dim report As String = Run(
             "【請求項１】（独）" & vbLf & "[軸]" & vbLf &
             "【請求項２】請求項1に記載の装置、1" & vbLf & "[軸]" & vbLf &
@@ -118,7 +118,7 @@ Public Class ReportTests
             "【請求項４】（独）" & vbLf & "[前記軸]" & vbLf).Out
         Dim lines As String() = Body(report)
         Assert.Equal("<a href=""#id2""><span class=""blue ante"">前記軸</span></a>", lines(5))
-        Assert.Equal("<a id=""id3""><span class=""blue ante"">前記軸</span></a>", lines(7))
+        Assert.Equal("<a href=""#id2""><span class=""blue ante"">前記軸</span></a>", lines(7))
     End Sub
 
     <Fact>

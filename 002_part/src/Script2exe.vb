@@ -51,7 +51,7 @@ Partial Class Script2exe
 
             ' This replaces the arguments set above. The temp file goes last so mawk treats it as
             ' the data input.
-            psi.Arguments = cmd & " " & tempInputFile
+            psi.Arguments = cmd & " """ & tempInputFile & """"
         End If
 
         work$ = System.IO.Path.GetFileName(
@@ -76,7 +76,7 @@ Partial Class Script2exe
             p.StandardInput.WriteLine("# =============================================================")
             p.StandardInput.WriteLine("BEGIN {")
             p.StandardInput.WriteLine("    # HTMLヘッダー：文字化け対策とレイアウトの再固定")
-            p.StandardInput.WriteLine("    print ""<html><head><meta charset='UTF-8'>""")
+            p.StandardInput.WriteLine("    print ""<html><head><meta charset='Shift_JIS'>""")
             p.StandardInput.WriteLine("    print ""<style>""")
             p.StandardInput.WriteLine("    print ""  html, body { margin: 0; padding: 0; background-color: #f4f7f9; text-align: left; }""")
             p.StandardInput.WriteLine("    print ""  div.pre { """)
@@ -141,7 +141,7 @@ Partial Class Script2exe
             p.StandardInput.WriteLine("    print ""      moveTip(e);""")
             p.StandardInput.WriteLine("    print ""    });""")
             p.StandardInput.WriteLine("    print ""    el.addEventListener('mousemove',moveTip);""")
-            p.StandardInput.WriteLine("    print ""    el.addEventListener('mouseout',function(){""")
+            p.StandardInput.WriteLine("    print ""    el.addEventListener('mouseout',function(e){""")
             p.StandardInput.WriteLine("    print ""      tip.style.display='none';""")
             p.StandardInput.WriteLine("    print ""      moveTip(e);""")
             p.StandardInput.WriteLine("    print ""    });""")
@@ -424,8 +424,8 @@ Partial Class Script2exe
             ' awk gives no fixed order for for-in. If several keys strip to the same text, which
             ' one is returned is not defined.
             p.StandardInput.WriteLine("        for (w in id_map) {")
-            p.StandardInput.WriteLine("            if (index(w, clm) == 1) {")
-            p.StandardInput.WriteLine("                w_strip = substr(w, length(clm) + 1);")
+            p.StandardInput.WriteLine("            if (index(w, clm) == 1 || index(w, ""♪"" clm) == 1) {")
+            p.StandardInput.WriteLine("                w_strip = substr(w, index(w, clm) + length(clm));")
             p.StandardInput.WriteLine("                # 赤先行詞キー特有の「♪」やエラー連番等を除去して純粋な文字列にする")
             p.StandardInput.WriteLine("                sub(/^♪[0-9]*\??/, """", w_strip);")
             p.StandardInput.WriteLine("                sub(/[0-9]+$/, """", w_strip);")
@@ -503,7 +503,7 @@ Partial Class Script2exe
             p.StandardInput.WriteLine("    }")
             p.StandardInput.WriteLine("")
             p.StandardInput.WriteLine("    for (nd = start_clm - 1; nd >= 1; nd--) {")
-            p.StandardInput.WriteLine("        if (!(nd in _fa_visited)) continue;")
+            p.StandardInput.WriteLine("        if (nd in _fa_visited) continue;")
             p.StandardInput.WriteLine("        found = find_in_clm(nozp, body, nd);")
             p.StandardInput.WriteLine("        if (found != """") return found;")
             p.StandardInput.WriteLine("    }")
@@ -562,9 +562,9 @@ Partial Class Script2exe
             p.StandardInput.WriteLine("    #    この関数内では絶対に変更しない。")
             p.StandardInput.WriteLine("    #    前記複数の云々もチェック可能に。")
             p.StandardInput.WriteLine("")
-            ' A leading modifier such as "特定の" or "各" is removed, and the remaining term is
-            ' registered as an alias.
-            p.StandardInput.WriteLine("	if(!match(word,/^第/) && match(word,/^前記の|上記の|(特有|特定|不特定|不確定|未確定|任意|所定|既定|仮定|不定|所与|一定|未定|暫定|単数|複数|単一|各々|一対|複数対|一方|他方|一連)の|^各/)){")
+            ' A leading modifier such as "特定の" or "各", also after a reference prefix, is removed, and
+            ' the remaining term is registered as an alias.
+            p.StandardInput.WriteLine("	if(!match(word,/^第/) && match(word,/^前記の|^上記の|^(前記|上記|当該|該)?(特有|特定|不特定|不確定|未確定|任意|所定|既定|仮定|不定|所与|一定|未定|暫定|単数|複数|単一|各々|一対|複数対|一方|他方|一連)の|^各/)){")
             p.StandardInput.WriteLine("        # 「特定の〇〇」→ 「〇〇」単体をエイリアス登録")
             p.StandardInput.WriteLine("        sub(/^[亜-熙々]+の|^各/,"""",word);")
             p.StandardInput.WriteLine("        if(!(ccm word in id_map))")
