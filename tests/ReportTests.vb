@@ -10,7 +10,7 @@ Public Class ReportTests
     ' tests/bin/<Configuration>/net10.0/
     Private Shared ReadOnly Config As String = New DirectoryInfo(AppContext.BaseDirectory).Parent.Name
     Private Shared ReadOnly Root As String = Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "../../../.."))
-    Private Shared ReadOnly Program As String = Path.Combine(Root, "002_part/src/bin", Config, "net48/Script2exe.exe")
+    Private Shared ReadOnly Program As String = Path.Combine(Root, "src/bin", Config, "net48/Script2exe.exe")
     Private Shared ReadOnly StubDir As String = Path.Combine(Root, "stubs/mawk/bin", Config, "net48")
 
     Private Shared Function CodePages() As Encoding
