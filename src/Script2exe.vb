@@ -8,9 +8,9 @@ Partial Class Script2exe
         ' cannot also arrive there. It is passed as a file operand instead.
         Dim cmd As String = " -f - "
         Dim mawk As String = "mawk.exe"
-        Dim work$
+        Dim exeName As String
         Dim psi As ProcessStartInfo
-        Dim re_expected As String = " {1.3.3 Adaptation for MBCS (P. yedoensis R28) by YAMADA Taro} "
+        Dim expectedVersion As String = " {1.3.3 Adaptation for MBCS (P. yedoensis R28) by YAMADA Taro} "
         Dim p As Process = Nothing
 
 
@@ -54,7 +54,7 @@ Partial Class Script2exe
             psi.Arguments = cmd & " """ & tempInputFile & """"
         End If
 
-        work$ = System.IO.Path.GetFileName(
+        exeName = Path.GetFileName(
             System.Reflection.Assembly.GetExecutingAssembly().Location)
 
         Try
@@ -637,8 +637,8 @@ Partial Class Script2exe
 
         Catch ex As Exception
             Console.WriteLine(ex.Message)
-            Console.Error.WriteLine(work$ & "の実行には　" & mawk & "　が必要です。")
-            Console.Error.WriteLine(mawk & re_expected & " expected for this EXE.")
+            Console.Error.WriteLine(exeName & "の実行には　" & mawk & "　が必要です。")
+            Console.Error.WriteLine(mawk & expectedVersion & " expected for this EXE.")
         End Try
 
         ' The temp file exists only when input was redirected. It is deleted even after a start
