@@ -16,9 +16,7 @@ Partial Class Script2exe
 
         ' Extra arguments are added after the program option and before the input file, each
         ' joined with one space and left unquoted.
-        If args.Length = 0 Then
-
-        Else
+        If args.Length > 0 Then
             For Each item As String In args
                 cmd &= " " & item
             Next
@@ -31,7 +29,6 @@ Partial Class Script2exe
         psi.UseShellExecute = False
         psi.RedirectStandardInput = True
 
-        Dim stdin As String = Nothing
         Dim tempInputFile As String = Nothing
 
         ' Without redirected input, no file operand is added, and the program text is the only
@@ -41,10 +38,8 @@ Partial Class Script2exe
             tempInputFile = Path.GetTempFileName()
             ' mawk compares bytes, so the claim text and the Japanese literals in the program must
             ' reach it in one encoding. The text is re-encoded to Shift_JIS here.
-            Dim sjisEncoding As System.Text.Encoding = System.Text.Encoding.GetEncoding("Shift_JIS")
-            Dim sw As New StreamWriter(tempInputFile, False, sjisEncoding)
-            stdin = Console.In.ReadToEnd()
-            sw.Write(stdin)
+            Dim sw As New StreamWriter(tempInputFile, False, System.Text.Encoding.GetEncoding("Shift_JIS"))
+            sw.Write(Console.In.ReadToEnd())
             ' The writer must be closed before mawk starts, so that the file is complete when mawk
             ' opens it.
             sw.Close()
